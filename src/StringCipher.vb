@@ -53,7 +53,11 @@ Public NotInheritable Class StringCipher
 
         Dim cryptoStream As New CryptoStream(memoryStream, decryptor, CryptoStreamMode.Read)
         Dim plainTextBytes = New Byte(cipherTextBytes.Length - 1) {}
-        Dim decryptedByteCount = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        Dim decryptedByteCount = 0, readCount As Integer
+        Do
+            readCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+            decryptedByteCount += readCount
+        Loop While readCount > 0
         memoryStream.Close()
         cryptoStream.Close()
         Return Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
