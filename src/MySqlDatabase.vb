@@ -27,7 +27,7 @@ Public NotInheritable Class MySqlDatabase
     End Sub
 
     Private Sub AssignParameters(ByVal cmd As MySqlCommand, ByVal parameterValues() As Object)
-        If cmd.Parameters.Count - 1 <> parameterValues.Length Then
+        If cmd.Parameters.Cast(Of MySqlParameter).Count(Function(p) p.Direction <> ParameterDirection.Output AndAlso p.Direction <> ParameterDirection.ReturnValue) <> parameterValues.Length Then
             Throw New ApplicationException("Stored procedure's parameters and parameter values does not match.")
         End If
 
@@ -249,6 +249,10 @@ Public NotInheritable Class MySqlDatabase
             reader = command.ExecuteReader(CommandBehavior.CloseConnection)
             returnValue = CInt(command.Parameters(0).Value)
         Catch ex As Exception
+            If connection IsNot Nothing Then
+                connection.Close()
+            End If
+
             Throw ex
         End Try
 
@@ -402,6 +406,10 @@ Public NotInheritable Class MySqlDatabase
                 End While
 
                 Dim sql = sqlBuffer.ToString()
+                If String.IsNullOrWhiteSpace(sql) Then
+                    Continue While
+                End If
+
                 command.CommandText = sql
                 command.CommandType = CommandType.Text
                 command.Parameters.Clear()

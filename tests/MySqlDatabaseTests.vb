@@ -11,6 +11,7 @@ Public Class MySqlDatabaseTests
         db.ExecuteNonQuery("DROP TABLE IF EXISTS people; CREATE TABLE people (id INT PRIMARY KEY, name VARCHAR(20)) ENGINE=InnoDB;" &
                            "INSERT INTO people VALUES (1, 'ann'), (2, 'bob');" &
                            "DROP FUNCTION IF EXISTS add_one; CREATE FUNCTION add_one(n INT) RETURNS INT RETURN n + 1;" &
+                           "DROP PROCEDURE IF EXISTS add_person; CREATE PROCEDURE add_person(IN person_id INT, IN person_name VARCHAR(20)) INSERT INTO people VALUES (person_id, person_name);" &
                            "DROP PROCEDURE IF EXISTS find_people; CREATE PROCEDURE find_people(OUT total INT, IN prefix VARCHAR(20)) " &
                            "BEGIN SELECT COUNT(*) INTO total FROM people; SELECT name FROM people WHERE name LIKE CONCAT(prefix, '%') ORDER BY id; END",
                            CommandType.Text)
@@ -42,8 +43,10 @@ Public Class MySqlDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub RoutineWithWrongCountOfValuesThrows()
+    Public Sub RoutineTakesOneValueEachInputParameter()
         Assert.Throws(Of ApplicationException)(Sub() db.ExecuteNonQuery("add_one", 0, 1, 2))
+        db.ExecuteNonQuery("add_person", 0, 3, "cy")
+        Assert.Equal("ann,bob,cy", Names())
     End Sub
 
     <Fact>
@@ -80,6 +83,13 @@ Public Class MySqlDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub ExecuteReaderOnRoutineReleasesItsConnectionOnError()
+        Dim onePooled As New MySqlDatabase With {.ConnectionString = db.ConnectionString & ";Max Pool Size=1;Connection Timeout=3"}
+        Assert.Throws(Of ApplicationException)(Sub() onePooled.ExecuteReader("add_one", 0, 1, 2))
+        Assert.Equal(Of Object)("ann", onePooled.ExecuteScalar("SELECT name FROM people WHERE id = 1", CommandType.Text))
+    End Sub
+
+    <Fact>
     Public Sub FillDatasetGivesOneTableEachResult()
         Dim ds = db.FillDataset("SELECT name FROM people; SELECT id FROM people WHERE id = @id", CommandType.Text, {New MySqlParameter("@id", 2)})
         Assert.Equal(2, ds.Tables.Count)
@@ -111,7 +121,7 @@ Public Class MySqlDatabaseTests
     <Fact>
     Public Sub ExecuteScriptRunsEachBatchWithTheParameters()
         Dim file = Path.GetTempFileName()
-        IO.File.WriteAllText(file, "DELETE FROM people" & vbLf & "  go " & vbLf & "INSERT INTO people VALUES (@id, 'dee')" & vbLf & "GO" & vbLf & "UPDATE people SET id = id + @id")
+        IO.File.WriteAllText(file, "DELETE FROM people" & vbLf & "  go " & vbLf & "INSERT INTO people VALUES (@id, 'dee')" & vbLf & "GO" & vbLf & "UPDATE people SET id = id + @id" & vbLf & "GO" & vbLf & vbLf)
         Try
             db.ExecuteScript(file, {New MySqlParameter("@id", 5)})
         Finally
