@@ -4,9 +4,9 @@ Imports System.Text
 
 Public NotInheritable Class StringCipher
 
+    Private Const initVector As String = "tu89geji340t89u2"
     ' This constant is used to determine the keysize of the encryption algorithm in bits.
     ' We divide this by 8 within the code below to get the equivalent number of bytes.
-    Private Const initVector As String = "tu89geji340t89u2"
     Private Const keysize As Integer = 256
 
     Private Sub New()
